@@ -76,11 +76,14 @@ Public Class TrialImageVersion
                 RemainsDays = DisplayApplicationStatus(DiffDate(strOldDay, strOldMonth, strOldYear), mintTrialPeriod)
                 mintSystem_UsedTrialDays = DiffDate(strOldDay, strOldMonth, strOldYear)
                 Dim strCurrentDate As String = Format(Today, "dd/MM/yyyy")
+                Dim firstDate, lastDate As Date
+                Dim firstAhead As Boolean = If(Date.TryParseExact(First, "dd/MM/yyyy", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, firstDate), firstDate > Today, First > strCurrentDate)
+                Dim lastPast As Boolean = If(Date.TryParseExact(Last, "dd/MM/yyyy", Globalization.CultureInfo.CurrentCulture, Globalization.DateTimeStyles.None, lastDate), lastDate < Today, Last < strCurrentDate)
                 If RemainsDays1 = 0 Then
                     Return "Sorry,Your trial period is over!!Please purchase this software."
                 End If
                 If Last.Substring(3, 2) > strCurrentDate.Substring(3, 2) Then
-                    If Last = strCurrentDate Or First > strCurrentDate Then
+                    If Last = strCurrentDate Or firstAhead Then
                         Return "Sorry,Your trial period is over!!Please purchase this software."
                     Else
                         strSystem_Used = GetLastAccessDateTime()
@@ -98,7 +101,7 @@ Public Class TrialImageVersion
                 Else
 
 
-                    If Last = strCurrentDate Or Last < strCurrentDate Or First > strCurrentDate Then
+                    If Last = strCurrentDate Or lastPast Or firstAhead Then
                         Return "Sorry,Your trial period is over!!Please purchase this software."
                     Else
 
@@ -200,7 +203,7 @@ Public Class TrialImageVersion
             Dim rkey = Registry.LocalMachine.OpenSubKey("SOFTWARE", True)
             rkey = Registry.LocalMachine.OpenSubKey("Software\SecurityApp", True)
             rtnSystem_User = SimpleCrypt(rkey.GetValue("System_Used"))
-            If rtnSystem_User = "" Or rtnSystem_User.ToString.Length <> Trim("10") Then
+            If rtnSystem_User = "" OrElse rtnSystem_User.ToString.Length <> Trim("10") Then
                 Return "You have change some settings,you are un-authorized to use the application."
             Else
                 Dim strCurrentDate As String = Format(Today, "dd/MM/yyyy")
