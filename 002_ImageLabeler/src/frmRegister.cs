@@ -51,8 +51,7 @@ namespace ImageLabeler
         private void btnSkip_Click(object sender, EventArgs e)
         {
             base.Hide();
-            frmMain main = new frmMain();
-            main.ShowDialog();
+            new frmMain().ShowDialog();
             base.Close();
         }
 
